@@ -2,7 +2,7 @@ Option Explicit On
 Imports Scripting
 Imports System.IO
 
-Module modInit15
+Public Module modInit15
 
     Public strAppName As String
     Public strAppVersion As String
