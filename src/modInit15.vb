@@ -509,7 +509,7 @@ Error_Handler:
         BILLION = 4294967296.0#
         ' 1000 * 10000 converts seconds to 100 ns ticks. Zero seconds gives a due time of -1 plus
         ' a wrapped low half, so the wait is not exactly zero.
-        dblTemp = lNumberOfSeconds * 1000 * 10000
+        dblTemp = lNumberOfSeconds * 1000.0# * 10000
         ' Due time is negative, so it is relative, in 100 ns ticks split into two signed 32-bit
         ' halves. For 5 seconds, dblTemp is 50,000,000, the high half is -1 and the low half is
         ' -50,000,000, which together read as -50,000,000.
