@@ -93,6 +93,12 @@ Public Module modInit15
         Exit Sub
 Error_Handler:
         MsgError()
+        ' After a write error the first close fails again on what was not written; the second
+        ' frees the file number.
+        On Error GoTo -1
+        On Error Resume Next
+        FileClose(100)
+        FileClose(100)
     End Sub
 
     Public Function AppPath(ByRef FileLog As String) As String
@@ -276,9 +282,9 @@ Error_Handler:
             OSRegisteredUser = objOperatingSystem.RegisteredUser
             OSSKU = objOperatingSystem.OperatingSystemSKU
             OSSerialNumber = objOperatingSystem.SerialNumber
-            ' This compares strings, not numbers: "6.1.7601" passes and "5.2.3790" does not. Older
-            ' systems get "0" for SKU and architecture, which WindowsSKU shows as "Undefined".
-            If OSVersion >= "6" Then
+            ' Val compares the leading number: "6.1.7601" and "10.0.19045" pass and "5.2.3790" does
+            ' not. Older systems get "0" for SKU and architecture, which WindowsSKU shows as "Undefined".
+            If Val(OSVersion) >= 6 Then
                 OSSKU = objOperatingSystem.OperatingSystemSKU
                 OSArchitecture = objOperatingSystem.OSArchitecture
             Else
@@ -394,6 +400,12 @@ Error_Handler:
 Error_Handler:
         MouseDefault()
         MsgError()
+        ' After a write error the first close fails again on what was not written; the second
+        ' frees the file number.
+        On Error GoTo -1
+        On Error Resume Next
+        FileClose(150)
+        FileClose(150)
     End Sub
 
     Public Sub File2List(ByRef ListName As Windows.Forms.ListBox, ByRef strFileName As String)
@@ -612,12 +624,12 @@ EH:
                 sRow = ""
                 For iCol = 0 To oLI.SubItems.Count - 1
                     If bShowAll Or oLV.Columns(iCol).Width > 0 Then
-                        ' Numeric cells are written bare and all other cells are quoted. Each cell
-                        ' ends in a comma that DropChar removes.
+                        ' Numeric cells without a comma are written bare and all other cells are
+                        ' quoted, their quotes doubled. Each cell ends in a comma that DropChar removes.
                         sRow = sRow + _
-                        IIf(IsNumeric(oLI.SubItems(iCol).Text), _
+                        IIf(IsNumeric(oLI.SubItems(iCol).Text) And InStr(oLI.SubItems(iCol).Text, ",") = 0, _
                         oLI.SubItems(iCol).Text & ",", sHead & _
-                        oLI.SubItems(iCol).Text & sDeli)
+                        Replace(oLI.SubItems(iCol).Text, sHead, sHead & sHead) & sDeli)
                     End If
 
                 Next
@@ -666,6 +678,7 @@ EH:
         Dim stH3 As String
         Dim stH4 As String
         Dim stH5 As String
+        On Error GoTo Error_Handler
         MouseWait()
         FileOpen(160, strFileName, OpenMode.Input)
         ' The first line is read and discarded as a header. An empty file makes this read fail.
@@ -675,7 +688,7 @@ EH:
             LineaString = LineInput(160)
 
             ' Each line must hold at least four commas. Fewer leave InStr at 0 and the Mid lengths
-            ' negative, which raises an exception to the caller since there is no handler here.
+            ' negative, which raises an exception; the handler closes the file and hands it on.
             stcom1 = InStr(LineaString, ",")
             stcom2 = InStr(stcom1 + 1, LineaString, ",")
             stcom3 = InStr(stcom2 + 1, LineaString, ",")
@@ -705,6 +718,11 @@ EH:
         ListName.Columns(3).Width = -2
         ListName.Columns(4).Width = -2
         ListName.Refresh()
+        Exit Sub
+Error_Handler:
+        FileClose(160)
+        MouseDefault()
+        Throw Err.GetException()
     End Sub
 
     Public Function Transform(ByVal text As String, ByVal key As String) As String

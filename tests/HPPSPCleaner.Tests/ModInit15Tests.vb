@@ -240,6 +240,8 @@ Public Class ModInit15Tests
         For column As Integer = 1 To 5
             view.Columns.Add("C" & column)
         Next
+        Assert.ThrowsAny(Of Exception)(Sub() File2ListView(view, NewFile("short.csv", "h1,h2" & vbCrLf & "a,b" & vbCrLf)))
+        Assert.Equal(Cursors.Default, Cursor.Current)
         File2ListView(view, NewFile("view.csv", "h1,h2,h3,h4,h5" & vbCrLf & "a, b ,c,d,e,f" & vbCrLf))
         Assert.Equal(1, view.Items.Count)
         Assert.Equal(New String() {"a", "b", "c", "d", "e,f"}, view.Items(0).SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text).ToArray())
