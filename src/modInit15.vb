@@ -561,9 +561,9 @@ Error_Handler:
 
     Public Function FolderExists(ByRef strFolder As String) As Boolean
         On Error Resume Next
-        Dim strTestFld As Object
-        strTestFld = CreateObject("Scripting.FileSystemObject")
-        If CBool(strTestFld.FolderExists(strFolder)) = True Then
+        Dim fso As Object
+        fso = CreateObject("Scripting.FileSystemObject")
+        If CBool(fso.FolderExists(strFolder)) = True Then
             Return (True)
         Else
             Return (False)
