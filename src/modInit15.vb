@@ -498,17 +498,15 @@ Error_Handler:
 
     Public Sub Wait(ByRef lNumberOfSeconds As Integer)
         Const NULL As Integer = 0
-        Dim dblTemp As Double
-        Dim dblTemp1 As Double
-        Dim BILLION As Double
+        Dim dblTicks As Double
+        Dim dblLowTicks As Double
+        Dim TWO_TO_32 As Double
         Dim liDueTime As FILETIME
         Dim hTimer As Integer
         Dim retval As Integer
-        Dim rv As Integer
         Dim lpTimerName As String
         Const manualReset As Integer = -1
         lpTimerName = My.Application.Info.AssemblyName & "Timer"
-        Dim bRet As Integer
         ' The timer is named, so another process using the same assembly name opens the same
         ' timer, and ERROR_ALREADY_EXISTS is then reported.
         hTimer = CreateWaitableTimer(NULL, manualReset, lpTimerName)
@@ -516,26 +514,26 @@ Error_Handler:
             ' Only a newly created timer gets this first arming, with a due time of -1, one tick.
             liDueTime.dwLowDateTime = -1
             liDueTime.dwHighDateTime = -1
-            rv = SetWaitableTimer(hTimer, liDueTime, 0, 0, 0, 0)
+            SetWaitableTimer(hTimer, liDueTime, 0, 0, 0, 0)
         End If
-        BILLION = 4294967296.0#
+        TWO_TO_32 = 4294967296.0#
         ' 1000 * 10000 converts seconds to 100 ns ticks. Zero seconds gives a due time of -1 plus
         ' a wrapped low half, so the wait is not exactly zero.
-        dblTemp = lNumberOfSeconds * 1000.0# * 10000
+        dblTicks = lNumberOfSeconds * 1000.0# * 10000
         ' Due time is negative, so it is relative, in 100 ns ticks split into two signed 32-bit
-        ' halves. For 5 seconds, dblTemp is 50,000,000, the high half is -1 and the low half is
+        ' halves. For 5 seconds, dblTicks is 50,000,000, the high half is -1 and the low half is
         ' -50,000,000, which together read as -50,000,000.
-        liDueTime.dwHighDateTime = -CInt(dblTemp / BILLION) - 1
-        dblTemp1 = -BILLION * (dblTemp / BILLION - Fix(dblTemp / BILLION))
+        liDueTime.dwHighDateTime = -CInt(dblTicks / TWO_TO_32) - 1
+        dblLowTicks = -TWO_TO_32 * (dblTicks / TWO_TO_32 - Fix(dblTicks / TWO_TO_32))
         ' CInt rounds to nearest, so when the fraction is 0.5 or more the high half comes out one
         ' too low and the low part falls below Int32 range. Adding 2^32 and raising the high half
         ' by one keeps the 64-bit sum and lets CInt below succeed.
-        If (dblTemp1 < -2147483648.0#) Then
-            dblTemp1 = BILLION + dblTemp1
+        If (dblLowTicks < -2147483648.0#) Then
+            dblLowTicks = TWO_TO_32 + dblLowTicks
             liDueTime.dwHighDateTime = liDueTime.dwHighDateTime + 1
         End If
-        liDueTime.dwLowDateTime = CInt(dblTemp1)
-        rv = SetWaitableTimer(hTimer, liDueTime, 0, 0, 0, 0)
+        liDueTime.dwLowDateTime = CInt(dblLowTicks)
+        SetWaitableTimer(hTimer, liDueTime, 0, 0, 0, 0)
         '      The message loop below will wait for either a Windows message or the
         '      timer signal. The use of MsgWaitForMultipleObjects is important since
         '      continuing to process Windows messages is imperative when there're other
