@@ -591,7 +591,7 @@ EH:
 
     Public Function ListViewToCSV(ByVal oLV As ListView, ByVal sFile As String) As String
         Dim sText As String
-        Dim sHead As String
+        Dim sQuote As String
         Dim sDeli As String
         Dim sRow As String
         Dim fi As FileInfo
@@ -603,7 +603,7 @@ EH:
         bShowAll = False
         Try
             sText = ""
-            sHead = Chr(34)
+            sQuote = Chr(34)
             sDeli = Chr(34) & ","
             sRow = ""
             'Create Header
@@ -611,7 +611,7 @@ EH:
                 ' Zero-width columns count as hidden and are left out, both from the header and
                 ' from each row.
                 If bShowAll Or oLV.Columns(iCol).Width > 0 Then
-                    sRow = sRow & sHead & _
+                    sRow = sRow & sQuote & _
                         Replace(oLV.Columns(iCol).Text, " ", "") & _
                         sDeli
                 End If
@@ -626,8 +626,8 @@ EH:
                         ' quoted, their quotes doubled. Each cell ends in a comma that DropChar removes.
                         sRow = sRow + _
                         IIf(IsNumeric(oLI.SubItems(iCol).Text) And InStr(oLI.SubItems(iCol).Text, ",") = 0, _
-                        oLI.SubItems(iCol).Text & ",", sHead & _
-                        Replace(oLI.SubItems(iCol).Text, sHead, sHead & sHead) & sDeli)
+                        oLI.SubItems(iCol).Text & ",", sQuote & _
+                        Replace(oLI.SubItems(iCol).Text, sQuote, sQuote & sQuote) & sDeli)
                     End If
 
                 Next
